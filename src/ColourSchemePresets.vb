@@ -97,7 +97,7 @@ Friend Module ColourSchemePresets
     End Function
 
     Friend Function PresetListDescription() As String
-        Dim sb As New Text.StringBuilder()
+        Dim sb As New System.Text.StringBuilder()
         sb.AppendLine("Colour scheme preset. 0 = Custom (empty). 1–10 = built-in (overridable on disk). 11+ = user presets on disk.")
         sb.AppendLine("Pulse Save preset (Sp) with P 1–10 to override that built-in, or P ≥ 11 for a user slot.")
         sb.AppendLine("File: " & UserPresetsFilePath())
@@ -387,7 +387,7 @@ Friend Module ColourSchemePresets
         Try
             Dim dir = UserPresetsDirectory()
             If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
-            Dim sb As New Text.StringBuilder()
+            Dim sb As New System.Text.StringBuilder()
             sb.AppendLine("# GumballGH Colour Scheme presets on disk (built-in overrides 1–10 and user slots P ≥ 11)")
             sb.AppendLine("# Not stored in .gh files — shared across documents.")
             Dim keys As New List(Of Integer)(UserPresets.Keys)
