@@ -119,6 +119,21 @@ Public Class ClippingBoxViewportTests
     End Sub
 
     <Fact>
+    Public Sub HoveringAFaceHandleDrawsItBolder()
+        _host.View.SendMouseMove(MouseButtons.None, _faceHandle)
+        Assert.Equal(1, _comp.HoverFace)
+        Assert.Equal(-1, _comp.HoverCorner)
+
+        Dim polygons = Redraw().Where(Function(r) r.Kind = "Polygon").ToList()
+        Assert.Single(polygons, Function(r) r.Colour = ClippingBoxComp.HandleHoverFill)
+        Assert.Equal(5, polygons.Where(Function(r) r.Colour = ClippingBoxComp.HandleFill).Count())
+        Assert.Equal(3, _host.View.LastPipeline.Records.Where(Function(r) r.Kind = "Line" AndAlso r.Thickness = 2).Count())
+
+        _host.View.SendMouseMove(MouseButtons.None, New Drawing.Point(50, 50))
+        Assert.Equal(-1, _comp.HoverFace)
+    End Sub
+
+    <Fact>
     Public Sub ClippedPreviewDrawsOnlyWhilePreviewedAndUnlocked()
         Assert.Contains(Redraw(), Function(r) r.Kind = "MeshShaded" AndAlso r.ClippingPlanes = 6)
 
