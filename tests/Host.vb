@@ -112,4 +112,37 @@ Friend Class HostScene
             Thread.Sleep(10)
         Loop While Environment.TickCount < until
     End Sub
+
+    ''' <summary>A Colour Scheme with preset P, its Cs wired into the Cs input of the given Clipping Box; solved.</summary>
+    Friend Function ColourScheme(preset As Integer, Optional consumer As ClippingBoxComp = Nothing) As ColourSchemeComp
+        If consumer IsNot Nothing AndAlso Input(consumer, "Cs") Is Nothing Then consumer.ShowAllZui()
+        Dim cs As New ColourSchemeComp()
+        Doc.AddObject(cs, False)
+        CObj(Input(cs, "P")).SetPersistentData(preset)
+        If consumer IsNot Nothing Then Input(consumer, "Cs").AddSource(cs.Params.Output(0))
+        Doc.NewSolution(False)
+        Return cs
+    End Function
+
+    ''' <summary>Wires a new parameter of the input's own type, holding the value, into the named input.</summary>
+    Friend Function Feed(comp As GH_Component, nick As String, value As Object) As Object
+        Dim source As Object = Activator.CreateInstance(Input(comp, nick).GetType())
+        source.SetPersistentData(value)
+        Doc.AddObject(source, False)
+        Input(comp, nick).AddSource(source)
+        Return source
+    End Function
+
+    ''' <summary>
+    ''' Checks that the presets file lives under the tests' HOME, then writes it (deletes it when Nothing) and
+    ''' clears the presets module's loaded flag, so the next read parses the file. Returns the file path.
+    ''' </summary>
+    Friend Shared Function FreshPresets(Optional fileText As String = Nothing) As String
+        Assert.StartsWith("/tmp/gumballgh-tests-home/", ColourSchemePresets.UserPresetsDirectory())
+        Dim file = ColourSchemePresets.UserPresetsFilePath()
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(file))
+        If fileText Is Nothing Then IO.File.Delete(file) Else IO.File.WriteAllText(file, fileText)
+        GetType(ColourSchemePresets).GetField("_diskLoaded", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
+        Return file
+    End Function
 End Class
