@@ -94,7 +94,7 @@ Public Class ClippingBoxViewportTests
         _comp.OpenFaceValueEditor(0, 1, New Drawing.Point(100, 100))
         Dim editor = _comp.FaceTextBox
         ' Outside clicks count only after the opening gesture's grace period.
-        HostScene.Pump(700)
+        HostScene.Pump(1000)
         Assert.True(_host.View.SendMouseDown(MouseButtons.Left, New Drawing.Point(50, 50)))
         HostScene.Pump(100)
 
