@@ -53,44 +53,6 @@ Namespace Grasshopper.Kernel
             Return True
         End Function
 
-        ''' <summary>Removes the object and its wires; update also solves.</summary>
-        Public Function RemoveObject(docObject As IGH_DocumentObject, update As Boolean) As Boolean
-            If docObject Is Nothing OrElse Not _objects.Contains(docObject) Then Return False
-            Dim params As New List(Of IGH_Param)()
-            Dim comp = TryCast(docObject, IGH_Component)
-            If comp IsNot Nothing Then
-                params.AddRange(comp.Params.Input)
-                params.AddRange(comp.Params.Output)
-            ElseIf TypeOf docObject Is IGH_Param Then
-                params.Add(DirectCast(docObject, IGH_Param))
-            End If
-            For Each p In params
-                For Each recipient In p.Recipients.ToList()
-                    recipient.RemoveSource(p)
-                Next
-                p.RemoveAllSources()
-            Next
-            _objects.Remove(docObject)
-            Dim obj = TryCast(docObject, GH_DocumentObject)
-            If obj IsNot Nothing Then obj.OwnerDocument = Nothing
-            docObject.RemovedFromDocument(Me)
-            If update Then NewSolution(False)
-            Return True
-        End Function
-
-        ''' <summary>Finds an object by instance id; unless topLevelOnly, component parameters are searched too.</summary>
-        Public Function FindObject(id As Guid, topLevelOnly As Boolean) As IGH_DocumentObject
-            For Each obj In _objects
-                If obj.InstanceGuid = id Then Return obj
-                Dim comp = TryCast(obj, IGH_Component)
-                If topLevelOnly OrElse comp Is Nothing Then Continue For
-                For Each p In comp.Params.Input.Concat(comp.Params.Output)
-                    If p.InstanceGuid = id Then Return p
-                Next
-            Next
-            Return Nothing
-        End Function
-
         ''' <summary>
         ''' Solves every expired object, upstream objects first, then raises SolutionEnd. A call made while a
         ''' solution runs is remembered and solved once after it ends.

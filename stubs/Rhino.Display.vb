@@ -21,8 +21,6 @@ Namespace Rhino.Display
     Public Class RhinoView
 
         Private _lastPipeline As DisplayPipeline
-        Private _lastBoundingBox As BoundingBox = BoundingBox.Empty
-        Private _redrawCount As Integer
 
         Friend Sub New(doc As RhinoDoc, name As String, screenRectangle As Rectangle, target As Point3d, cameraDirection As Vector3d, pixelsPerUnit As Double)
             Document = doc
@@ -47,29 +45,14 @@ Namespace Rhino.Display
         ''' </summary>
         Public Sub Redraw()
             Dim pipeline As New DisplayPipeline()
-            _lastBoundingBox = DisplayConduit.DrawAll(Me, pipeline)
+            DisplayConduit.DrawAll(Me, pipeline)
             _lastPipeline = pipeline
-            _redrawCount += 1
         End Sub
 
         ''' <summary>Host side: the pipeline of the latest Redraw, holding what was drawn.</summary>
         Public ReadOnly Property LastPipeline As DisplayPipeline
             Get
                 Return _lastPipeline
-            End Get
-        End Property
-
-        ''' <summary>Host side: the bounds the conduits included during the latest Redraw.</summary>
-        Public ReadOnly Property LastBoundingBox As BoundingBox
-            Get
-                Return _lastBoundingBox
-            End Get
-        End Property
-
-        ''' <summary>Host side: how many times Redraw ran.</summary>
-        Public ReadOnly Property RedrawCount As Integer
-            Get
-                Return _redrawCount
             End Get
         End Property
 
@@ -202,7 +185,7 @@ Namespace Rhino.Display
         End Sub
 
         ''' <summary>One redraw of view into pipeline; returns the bounds the conduits included.</summary>
-        Friend Shared Function DrawAll(view As RhinoView, pipeline As DisplayPipeline) As BoundingBox
+        Friend Shared Sub DrawAll(view As RhinoView, pipeline As DisplayPipeline)
             Dim conduits As DisplayConduit() = EnabledConduits.ToArray()
             Dim bounds As New CalculateBoundingBoxEventArgs(pipeline, view)
             For Each conduit As DisplayConduit In conduits
@@ -215,8 +198,7 @@ Namespace Rhino.Display
             For Each conduit As DisplayConduit In conduits
                 conduit.DrawForeground(e)
             Next
-            Return bounds.BoundingBox
-        End Function
+        End Sub
 
     End Class
 
@@ -249,13 +231,6 @@ Namespace Rhino.Display
         Public Sub IncludeBoundingBox(box As BoundingBox)
             _boundingBox.Union(box)
         End Sub
-
-        ''' <summary>Host side: the union of the included boxes.</summary>
-        Public ReadOnly Property BoundingBox As BoundingBox
-            Get
-                Return _boundingBox
-            End Get
-        End Property
 
     End Class
 

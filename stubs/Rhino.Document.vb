@@ -140,14 +140,6 @@ Namespace Rhino.DocObjects.Tables
             Return obj
         End Function
 
-        ''' <summary>Host side: adds a copy of the geometry as a document object.</summary>
-        Public Function Add(geometry As GeometryBase) As Guid
-            If geometry Is Nothing Then Return Guid.Empty
-            Dim obj As New RhinoObject(geometry.Duplicate())
-            _objects.Add(obj.Id, obj)
-            Return obj.Id
-        End Function
-
         ''' <summary>Host side: places the block definition at definitionIndex with xform.</summary>
         Public Function AddInstanceObject(definitionIndex As Integer, xform As Transform) As Guid
             Dim definitions = _doc.InstanceDefinitions

@@ -82,10 +82,14 @@ Public Class ClippingBoxSolveTests
         Dim group As New GH_GeometryGroup()
         group.Objects.Add(HostScene.MeshBox(0, 0, 0, 1, 1, 1))
         group.Objects.Add(HostScene.MeshBox(5, 0, 0, 6, 1, 1))
-        Dim comp = host.ClippingBox({block}, {group})
+        ' A block placed in the Rhino document and referenced by its object id.
+        Dim placed = host.RhinoDocument.Objects.AddInstanceObject(definition, Transform.Translation(New Vector3d(0, 50, 0)))
+        Dim referenced As New GH_InstanceReference(Nothing) With {.ReferenceID = placed}
+        Dim comp = host.ClippingBox({block}, {group}, {referenced})
 
         Dim boxes = HostScene.Boxes(comp)
         Assert.Equal(100.5, boxes(0).Center.X, 6)
+        Assert.Equal(50.5, boxes(2).Center.Y, 6)
         Assert.Equal(1.02, boxes(0).Max.X - boxes(0).Min.X, 6)
         Assert.Equal(6.02, boxes(1).Max.X - boxes(1).Min.X, 6)
         ' The drawables are the block's pieces placed in the world and the group's members.
