@@ -60,22 +60,10 @@ Namespace Grasshopper.Kernel.Types
         End Function
 
         Public Overridable Function CastFrom(source As Object) As Boolean Implements IGH_Goo.CastFrom
-            If source Is Nothing Then Return False
-            If TypeOf source Is T Then
-                Value = DirectCast(source, T)
-                Return True
-            End If
             Dim converted As T = Nothing
-            Dim goo = TryCast(source, IGH_Goo)
-            If goo IsNot Nothing AndAlso goo.CastTo(converted) Then
-                Value = converted
-                Return True
-            End If
-            If GooConversion.TryChangePrimitive(source, converted) Then
-                Value = converted
-                Return True
-            End If
-            Return False
+            If Not GooConversion.TryCastValue(source, converted) Then Return False
+            Value = converted
+            Return True
         End Function
 
         Public Overridable Function CastTo(Of Q)(ByRef target As Q) As Boolean Implements IGH_Goo.CastTo
@@ -386,11 +374,8 @@ Namespace Grasshopper.Kernel.Types
             Return True
         End Function
 
-        ''' <summary>
-        ''' Converts item to T: item itself when it is a T, else the goo's CastTo, else a new T's CastFrom
-        ''' (geometric goo types go through GH_Convert.ToGeometricGoo).
-        ''' </summary>
-        Friend Function TryConvert(Of T)(item As Object, ByRef result As T) As Boolean
+        ''' <summary>item as a T: itself when it is one, else the goo's CastTo, else a primitive conversion.</summary>
+        Friend Function TryCastValue(Of T)(item As Object, ByRef result As T) As Boolean
             If item Is Nothing Then Return False
             If TypeOf item Is T Then
                 result = DirectCast(item, T)
@@ -398,14 +383,20 @@ Namespace Grasshopper.Kernel.Types
             End If
             Dim converted As T = Nothing
             Dim goo = TryCast(item, IGH_Goo)
-            If goo IsNot Nothing AndAlso goo.CastTo(converted) Then
+            If (goo IsNot Nothing AndAlso goo.CastTo(converted)) OrElse TryChangePrimitive(item, converted) Then
                 result = converted
                 Return True
             End If
-            If TryChangePrimitive(item, converted) Then
-                result = converted
-                Return True
-            End If
+            Return False
+        End Function
+
+        ''' <summary>
+        ''' Converts item to T: item itself when it is a T, else the goo's CastTo, else a new T's CastFrom
+        ''' (geometric goo types go through GH_Convert.ToGeometricGoo).
+        ''' </summary>
+        Friend Function TryConvert(Of T)(item As Object, ByRef result As T) As Boolean
+            If item Is Nothing Then Return False
+            If TryCastValue(item, result) Then Return True
             Dim tt = GetType(T)
             If Not GetType(IGH_Goo).IsAssignableFrom(tt) Then Return False
             If tt.IsInterface OrElse tt.IsAbstract Then
