@@ -268,7 +268,7 @@ Partial Public Class ClippingBoxComp
         Dim pl As Plane = Nothing
         If TryParsePlane(goo, pl) Then
           planes.Add(pl)
-          keyParts.Add("P|" & pl.Origin.X.ToString("R") & "," & pl.Origin.Y.ToString("R") & "," & pl.Origin.Z.ToString("R") & "|" & pl.XAxis.X.ToString("R") & "," & pl.YAxis.Y.ToString("R") & "," & pl.ZAxis.Z.ToString("R"))
+          keyParts.Add("P|" & PlaneKeyFragment(pl))
           ' Planes never feed the geometry bounds in this loop; their origins are merged after it.
           Continue For
         End If
@@ -526,9 +526,9 @@ Partial Public Class ClippingBoxComp
           If cuttingMeshes.Count = 0 Then Exit For
         Next
         For Each fm As Mesh In cuttingMeshes
-          If fm Is Nothing OrElse Not fm.IsValid Then Continue For
-          ' Non-cap pieces never enter SectionFills, so they are disposed here.
-          If Not IsThinPlanarMeshCap(fm, cutPlane, modelAbSTolerance) Then
+          If fm Is Nothing Then Continue For
+          ' Invalid and non-cap pieces never enter SectionFills, so they are disposed here.
+          If Not fm.IsValid OrElse Not IsThinPlanarMeshCap(fm, cutPlane, modelAbSTolerance) Then
             Try
               fm.Dispose()
             Catch

@@ -1005,9 +1005,10 @@ Public Class ColourSchemeComp
     ' Acts on the P from the last solve, not on any value connected since.
     Dim idx As Integer = _lastPresetIndex
     If Not ColourSchemePresets.IsUserSaved(idx) Then
-      AddRuntimeMessage(GH_RuntimeMessageLevel.Blank, "No disk-saved override for the current P (save with Sp on P 1–10 or ≥ 11 first).")
-      ' Expires the solution even though nothing was cleared, so the component solves again.
+      ' Expires the solution even though nothing was cleared, so the component solves again. The
+      ' notice is added after that solve, which would otherwise clear it.
       ExpireSolution(True)
+      AddRuntimeMessage(GH_RuntimeMessageLevel.Blank, "No disk-saved override for the current P (save with Sp on P 1–10 or ≥ 11 first).")
       Return
     End If
     RecordUndoEvent("Reset saved preset")

@@ -214,12 +214,13 @@ Friend Module ColourSchemePresets
 
     Private Sub EnsureLoadedFromDisk()
         If _diskLoaded Then Return
-        ' The flag is set before loading, so a load that throws is never retried this session. The
-        ' error is swallowed, and any presets parsed before the failure stay in memory.
+        ' The flag is set before loading and cleared again when the load throws, so a failed load
+        ' (file locked or unreadable) is retried on the next access. The error is swallowed.
         _diskLoaded = True
         Try
             LoadFromDisk()
         Catch
+            _diskLoaded = False
         End Try
     End Sub
 
@@ -380,10 +381,11 @@ Friend Module ColourSchemePresets
 
     ''' <summary>
     ''' Rewrites the whole file from memory in ascending slot order, so comments or unknown lines in
-    ''' the existing file are lost. Returns False on any I/O failure; memory then already holds the
-    ''' change while the file does not.
+    ''' the existing file are lost. Returns False on any I/O failure, or without writing when the
+    ''' file could not be loaded; memory then already holds the change while the file does not.
     ''' </summary>
     Private Function PersistToDisk() As Boolean
+        If Not _diskLoaded Then Return False
         Try
             Dim dir = UserPresetsDirectory()
             If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)

@@ -46,10 +46,8 @@ Public Class GeometrySelectUndo
   End Function
 
   Protected Overrides Sub Internal_Undo(doc As GH_Document)
-    Dim o = TryCast(doc.FindObject(_ownerId, True), GeometrySelectComp)
-    ' The component has been deleted, so there is nothing to restore.
-    If o Is Nothing Then Return
-    o.SetSelectionFromUndo(_selected, _preserve, _proximity, _saveShifted, _shiftedKeys, _preselected, _split, _nulls, _lockUnselected)
+    ' Undo swaps like redo, so the state it replaces is kept for the next redo.
+    Internal_Redo(doc)
   End Sub
 
   Protected Overrides Sub Internal_Redo(doc As GH_Document)

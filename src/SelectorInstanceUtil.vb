@@ -258,7 +258,11 @@ Module SelectorInstanceUtil
                     If instRef.InstanceDefinition IsNot Nothing Then
                         TraverseModelDefinition(instRef.InstanceDefinition, childXform, action)
                     Else
-                        ForEachWorldPiece(instRef.Value, instRef, action)
+                        ' The child places its pieces by its own transform; the parent's is applied after.
+                        ForEachWorldPiece(instRef.Value, instRef, Sub(piece)
+                                                                      piece.Transform(parentXform)
+                                                                      action(piece)
+                                                                  End Sub)
                     End If
                 End If
             Else

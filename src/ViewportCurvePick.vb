@@ -129,16 +129,15 @@ Friend Module ViewportCurvePick
             Return
         End If
 
-        ' If the point is behind the camera, an endpoint in front is used instead, but the squared
-        ' distance of the point is kept.
+        ' If the point is behind the camera, an endpoint in front is considered instead, with its
+        ' own distance.
         If Not IsInFrontOfCamera(vp, hit3) Then
             If IsInFrontOfCamera(vp, a) Then
-                hit3 = a
+                ConsiderPoint(vp, cursor, a, bestD, best)
             ElseIf IsInFrontOfCamera(vp, b) Then
-                hit3 = b
-            Else
-                Return
+                ConsiderPoint(vp, cursor, b, bestD, best)
             End If
+            Return
         End If
 
         bestD = d2

@@ -84,6 +84,21 @@ Public Class ColourSchemePresetsTests
     End Sub
 
     <Fact>
+    Public Sub AFailedLoadIsRetriedBeforeASaveRewritesTheFile()
+        Dim file = HostScene.FreshPresets(String.Join(vbLf, {"PRESET 12", "Td 1", "END"}))
+        ' The file is locked while the store first loads, so that load fails.
+        Using IO.File.Open(file, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.False(ColourSchemePresets.IsUserSaved(12))
+        End Using
+        Dim signal As ColourSchemeData = Nothing
+        ColourSchemePresets.TryGetPreset(1, signal)
+
+        Assert.True(ColourSchemePresets.SaveUserPreset(3, signal))
+        Assert.Contains("PRESET 12", IO.File.ReadAllText(file))
+        Assert.True(ColourSchemePresets.IsUserSaved(12))
+    End Sub
+
+    <Fact>
     Public Sub RevealCreatesThePresetsFolder()
         HostScene.FreshPresets()
         Dim dir = ColourSchemePresets.UserPresetsDirectory()
