@@ -647,9 +647,10 @@ Partial Public Class ClippingBoxComp
     If irGoo IsNot Nothing Then
       Dim irGeom As InstanceReferenceGeometry = SelectorInstanceUtil.CreateInstanceReferenceGeometry(irGoo)
       ' Counting before and after tells whether any world pieces were produced. If none were,
-      ' the generic conversion below still gets a try.
+      ' the generic conversion below still gets a try. Each piece is disposed when the callback
+      ' returns, so a duplicate is stored.
       Dim before As Integer = dest.Count
-      SelectorInstanceUtil.ForEachWorldPiece(irGeom, irGoo, Sub(worldPiece) dest.Add(worldPiece))
+      SelectorInstanceUtil.ForEachWorldPiece(irGeom, irGoo, Sub(worldPiece) dest.Add(worldPiece.Duplicate()))
       If dest.Count > before Then Return
     End If
 
@@ -664,7 +665,7 @@ Partial Public Class ClippingBoxComp
       Dim irGeom2 As InstanceReferenceGeometry = TryCast(g, InstanceReferenceGeometry)
       If irGeom2 IsNot Nothing Then
         Dim before2 As Integer = dest.Count
-        SelectorInstanceUtil.ForEachWorldPiece(irGeom2, Nothing, Sub(worldPiece) dest.Add(worldPiece))
+        SelectorInstanceUtil.ForEachWorldPiece(irGeom2, Nothing, Sub(worldPiece) dest.Add(worldPiece.Duplicate()))
         If dest.Count > before2 Then Return
       Else
         Try

@@ -94,6 +94,7 @@ Public Class ClippingBoxSolveTests
         Assert.Equal(6.02, boxes(1).Max.X - boxes(1).Min.X, 6)
         ' The drawables are the block's pieces placed in the world and the group's members.
         Assert.Equal(100.0, comp.SlotClipDrawables(0).Single().GetBoundingBox(True).Min.X, 9)
+        Assert.True(comp.SlotClipDrawables(0).Single().IsValid)
         Assert.Equal(2, comp.SlotClipDrawables(1).Count)
     End Sub
 
