@@ -64,32 +64,32 @@ Public Class ButtonToggleUndo
 
         ' The live state is captured before SetStateFromUndo overwrites it, then kept as the
         ' snapshot for the next call.
-        Dim typedObjectStates As New List(Of Boolean)(target.States)
-        Dim typedObjectPressed As New List(Of Boolean)(target.PressedSlots)
-        Dim typedObjectPreserve As Boolean = target.PreserveChanges
-        Dim typedObjectProx As Boolean = target.ProximityCache
-        Dim typedObjectSaveShifted As Boolean = target.SaveShifted
-        Dim typedObjectShifted As List(Of ShiftedButtonEntry) =
+        Dim curStates As New List(Of Boolean)(target.States)
+        Dim curPressed As New List(Of Boolean)(target.PressedSlots)
+        Dim curPreserve As Boolean = target.PreserveChanges
+        Dim curProximity As Boolean = target.ProximityCache
+        Dim curSaveShifted As Boolean = target.SaveShifted
+        Dim curShifted As List(Of ShiftedButtonEntry) =
             If(target.ShiftedEntries Is Nothing,
                New List(Of ShiftedButtonEntry)(),
                New List(Of ShiftedButtonEntry)(target.ShiftedEntries))
-        Dim typedObjectMode As Integer = target.ControlMode
-        Dim typedObjectLock As Boolean = target.LockUnselected
-        Dim typedObjectWorkWhenHidden As Boolean = target.WorkWhenHidden
-        Dim typedObjectClickWhenHovered As Boolean = target.ClickWhenHovered
+        Dim curMode As Integer = target.ControlMode
+        Dim curLockUnselected As Boolean = target.LockUnselected
+        Dim curWorkWhenHidden As Boolean = target.WorkWhenHidden
+        Dim curClickWhenHovered As Boolean = target.ClickWhenHovered
 
         target.SetStateFromUndo(Me._states, Me._pressed, Me._preserve, Me._proximity, Me._saveShifted, Me._shifted, Me._mode, Me._lockUnselected, Me._workWhenHidden, Me._clickWhenHovered)
 
-        Me._states = typedObjectStates
-        Me._pressed = typedObjectPressed
-        Me._preserve = typedObjectPreserve
-        Me._proximity = typedObjectProx
-        Me._saveShifted = typedObjectSaveShifted
-        Me._shifted = typedObjectShifted
-        Me._mode = typedObjectMode
-        Me._lockUnselected = typedObjectLock
-        Me._workWhenHidden = typedObjectWorkWhenHidden
-        Me._clickWhenHovered = typedObjectClickWhenHovered
+        Me._states = curStates
+        Me._pressed = curPressed
+        Me._preserve = curPreserve
+        Me._proximity = curProximity
+        Me._saveShifted = curSaveShifted
+        Me._shifted = curShifted
+        Me._mode = curMode
+        Me._lockUnselected = curLockUnselected
+        Me._workWhenHidden = curWorkWhenHidden
+        Me._clickWhenHovered = curClickWhenHovered
     End Sub
 
 End Class

@@ -14,7 +14,7 @@ Partial Public Class ClippingBoxComp
     New Integer() {0, 4}, New Integer() {1, 5}, New Integer() {2, 6}, New Integer() {3, 7}
   }
 
-  Friend Function SpotsValid() As Boolean
+  Friend Function AnySlotValid() As Boolean
     For Each s As ClippingBoxSlot In Slots
       If s.IsValid() Then Return True
     Next

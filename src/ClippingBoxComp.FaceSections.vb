@@ -22,11 +22,11 @@ Partial Public Class ClippingBoxComp
     Private Shared Sub AppendPlanarFillsFromClosedCurves(crvs As List(Of Curve), tol As Double, dest As List(Of Brep))
         ' Empty or missing input leaves dest unchanged.
         If crvs Is Nothing OrElse dest Is Nothing OrElse crvs.Count = 0 Then Return
-        Dim named As New List(Of Curve)()
-        ClippingBoxComp.CollectClosedSectionLoops(crvs, tol, named)
-        If named.Count = 0 Then Return
+        Dim closedLoops As New List(Of Curve)()
+        ClippingBoxComp.CollectClosedSectionLoops(crvs, tol, closedLoops)
+        If closedLoops.Count = 0 Then Return
         Try
-            Dim planarBreps As Brep() = Brep.CreatePlanarBreps(named, tol)
+            Dim planarBreps As Brep() = Brep.CreatePlanarBreps(closedLoops, tol)
             If planarBreps IsNot Nothing Then
                 For Each wb As Brep In planarBreps
                     If wb IsNot Nothing AndAlso wb.IsValid Then dest.Add(wb)
@@ -36,7 +36,7 @@ Partial Public Class ClippingBoxComp
         End Try
         ' The loops are disposed even when CreatePlanarBreps throws. The Breps in dest do not
         ' depend on them afterwards.
-        For Each c As Curve In named
+        For Each c As Curve In closedLoops
             Try
                 c.Dispose()
             Catch
@@ -337,7 +337,7 @@ Partial Public Class ClippingBoxComp
         If faceCrvs Is Nothing OrElse faceCrvs.Count = 0 OrElse dest Is Nothing Then Return
 
         ' Join connected short fragments so the region does not sit as tiny dash pieces.
-        Dim named As New List(Of Curve)()
+        Dim closedLoops As New List(Of Curve)()
         Dim joined As Curve() = Nothing
         Try
             ' The join gap is never below MinHalfExtent, so a zero tolerance still joins touching
@@ -436,10 +436,10 @@ Partial Public Class ClippingBoxComp
                     End If
                 End If
 
-                ' Only closed curves reach named. Ownership moves there, and work is set to
+                ' Only closed curves reach closedLoops. Ownership moves there, and work is set to
                 ' Nothing so the later dispose paths skip it.
                 If work IsNot Nothing AndAlso work.IsClosed Then
-                    named.Add(work)
+                    closedLoops.Add(work)
                     work = Nothing
                 ElseIf work IsNot Nothing Then
                     work.Dispose()
@@ -454,7 +454,7 @@ Partial Public Class ClippingBoxComp
             End Try
         Next
 
-        ' Joined curves are disposed only after the loop has read them. Everything kept in named
+        ' Joined curves are disposed only after the loop has read them. Everything kept in closedLoops
         ' is an independent duplicate.
         If joined IsNot Nothing Then
             For Each x As Curve In joined
@@ -467,9 +467,9 @@ Partial Public Class ClippingBoxComp
             Next
         End If
 
-        If named.Count = 0 Then Return
+        If closedLoops.Count = 0 Then Return
         Try
-            Dim planarBreps As Brep() = Brep.CreatePlanarBreps(named, tol)
+            Dim planarBreps As Brep() = Brep.CreatePlanarBreps(closedLoops, tol)
             If planarBreps IsNot Nothing Then
                 For Each b As Brep In planarBreps
                     If b IsNot Nothing AndAlso b.IsValid Then dest.Add(b)
@@ -478,7 +478,7 @@ Partial Public Class ClippingBoxComp
         Catch
         End Try
 
-        For Each cc As Curve In named
+        For Each cc As Curve In closedLoops
             Try
                 cc.Dispose()
             Catch

@@ -72,9 +72,9 @@ Partial Public Class ClippingBoxComp
     Dim b As Boolean = True
     reader.TryGetBoolean("CB_Active", b)
     Active = b
-    Dim lockUa As Boolean = True
-    reader.TryGetBoolean("CB_LockUnselected", lockUa)
-    LockUnselected = lockUa
+    Dim lockUnsel As Boolean = True
+    reader.TryGetBoolean("CB_LockUnselected", lockUnsel)
+    LockUnselected = lockUnsel
     Dim fill As Boolean = False
     reader.TryGetBoolean("CB_FillSections", fill)
     FillSections = fill

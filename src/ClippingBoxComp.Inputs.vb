@@ -217,15 +217,15 @@ Partial Public Class ClippingBoxComp
     Dim i As Integer = FindInputIndexByNick("Fs")
     If i < 0 Then Return
     ' The current property value is the default, so a missing or failed read keeps it unchanged.
-    Dim totalFs As Boolean = FillSections
-    If DA.GetData(i, totalFs) Then FillSections = totalFs
+    Dim fsInput As Boolean = FillSections
+    If DA.GetData(i, fsInput) Then FillSections = fsInput
   End Sub
 
   Private Sub ReadSectionCurvesInput(DA As IGH_DataAccess)
     Dim i As Integer = FindInputIndexByNick("Sc")
     If i < 0 Then Return
-    Dim totalSc As Boolean = ShowSectionCurves
-    If DA.GetData(i, totalSc) Then ShowSectionCurves = totalSc
+    Dim scInput As Boolean = ShowSectionCurves
+    If DA.GetData(i, scInput) Then ShowSectionCurves = scInput
   End Sub
 
   ' ------------------------------------------------------------------------
@@ -462,9 +462,9 @@ Partial Public Class ClippingBoxComp
     Dim members As New List(Of Types.IGH_GeometricGoo)()
     If TryEnumerateGeometryGroupMembers(goo, members) AndAlso members.Count > 0 Then
       Dim any As Boolean = False
-      For Each sub_ As Types.IGH_GeometricGoo In members
+      For Each member As Types.IGH_GeometricGoo In members
         Dim subBB As BoundingBox = BoundingBox.Empty
-        If TryGetWorldBounds(sub_, subBB) AndAlso subBB.IsValid Then
+        If TryGetWorldBounds(member, subBB) AndAlso subBB.IsValid Then
           bb.Union(subBB)
           any = True
         End If
@@ -538,9 +538,9 @@ Partial Public Class ClippingBoxComp
     ' through their own GetGeometryGroup.
     If grp Is Nothing Then grp = TryGetObjectifyGeometryGroup(goo)
     If grp Is Nothing Then
-      Dim d2 As Types.GH_GeometryGroup = Nothing
+      Dim castGroup As Types.GH_GeometryGroup = Nothing
       Try
-        If DirectCast(goo, IGH_Goo).CastTo(d2) AndAlso d2 IsNot Nothing Then grp = d2
+        If DirectCast(goo, IGH_Goo).CastTo(castGroup) AndAlso castGroup IsNot Nothing Then grp = castGroup
       Catch
         grp = Nothing
       End Try
@@ -637,8 +637,8 @@ Partial Public Class ClippingBoxComp
 
     Dim members As New List(Of Types.IGH_GeometricGoo)()
     If TryEnumerateGeometryGroupMembers(goo, members) Then
-      For Each sub_ As Types.IGH_GeometricGoo In members
-        AppendDrawablesFromGoo(sub_, dest)
+      For Each member As Types.IGH_GeometricGoo In members
+        AppendDrawablesFromGoo(member, dest)
       Next
       Return
     End If

@@ -48,7 +48,7 @@ Partial Public Class ClippingBoxComp
   '(flat or zero-size planar selection) the extent on that axis falls back to the larger of a fifth of
   'the default half-size and the planar grip pick radius.
   Private Function SlotFromOrientedLocalBox(frame As Plane, localBb As BoundingBox, key As String) As ClippingBoxSlot
-    Dim modelAbSTolerance As Double = ModelAbsoluteTolerance()
+    Dim modelAbsTolerance As Double = ModelAbsoluteTolerance()
     ' An invalid frame or box yields a slot that holds only the key.
     If Not frame.IsValid OrElse Not localBb.IsValid Then
       Return New ClippingBoxSlot() With {.SourceKey = key}
@@ -60,22 +60,22 @@ Partial Public Class ClippingBoxComp
     ' Inflate by at least ten tolerances and never less than 0.001; large boxes use a
     ' ten-thousandth of the diagonal instead. Example: tolerance 0.001 and diagonal 500 give
     ' max(0.01, 0.05) = 0.05.
-    Dim inflateDist As Double = Math.Max(modelAbSTolerance * PlanarGripPickPixels, 1.0E-3)
+    Dim inflateDist As Double = Math.Max(modelAbsTolerance * PlanarGripPickPixels, 1.0E-3)
     If localDiagonal > 0 Then
       inflateDist = Math.Max(inflateDist, localDiagonal * 1.0E-4)
     End If
     inflatedLocalBb.Inflate(inflateDist)
 
     'Get all the Interval ranges.
-    Dim minGrip As Double = modelAbSTolerance * PlanarGripPickPixels
-    ' Despite the name, this is the full extent on the axis, floored at the tolerance; the
-    ' intervals below take half of it on each side of the centered origin.
-    Dim halfX As Double = Math.Max(inflatedLocalBb.Max.X - inflatedLocalBb.Min.X, modelAbSTolerance)
-    Dim halfY As Double = Math.Max(inflatedLocalBb.Max.Y - inflatedLocalBb.Min.Y, modelAbSTolerance)
-    Dim halfZ As Double = Math.Max(inflatedLocalBb.Max.Z - inflatedLocalBb.Min.Z, modelAbSTolerance)
-    If halfX <= modelAbSTolerance Then halfX = Math.Max(DefaultHalfSize * 0.2, minGrip)
-    If halfY <= modelAbSTolerance Then halfY = Math.Max(DefaultHalfSize * 0.2, minGrip)
-    If halfZ <= modelAbSTolerance Then halfZ = Math.Max(DefaultHalfSize * 0.2, minGrip)
+    Dim minGrip As Double = modelAbsTolerance * PlanarGripPickPixels
+    ' The full extent on each axis, floored at the tolerance; the intervals below take half of it
+    ' on each side of the centered origin.
+    Dim sizeX As Double = Math.Max(inflatedLocalBb.Max.X - inflatedLocalBb.Min.X, modelAbsTolerance)
+    Dim sizeY As Double = Math.Max(inflatedLocalBb.Max.Y - inflatedLocalBb.Min.Y, modelAbsTolerance)
+    Dim sizeZ As Double = Math.Max(inflatedLocalBb.Max.Z - inflatedLocalBb.Min.Z, modelAbsTolerance)
+    If sizeX <= modelAbsTolerance Then sizeX = Math.Max(DefaultHalfSize * 0.2, minGrip)
+    If sizeY <= modelAbsTolerance Then sizeY = Math.Max(DefaultHalfSize * 0.2, minGrip)
+    If sizeZ <= modelAbsTolerance Then sizeZ = Math.Max(DefaultHalfSize * 0.2, minGrip)
 
     'Get the local center from the inflated local box.  Map into world coords for the slot frame.
     Dim localCx As Double = (inflatedLocalBb.Min.X + inflatedLocalBb.Max.X) * 0.5
@@ -88,9 +88,9 @@ Partial Public Class ClippingBoxComp
 
     Dim slot = New ClippingBoxSlot() With {
       .Frame = slotFrame,
-      .X = New Interval(-halfX * 0.5, halfX * 0.5),
-      .Y = New Interval(-halfY * 0.5, halfY * 0.5),
-      .Z = New Interval(-halfZ * 0.5, halfZ * 0.5),
+      .X = New Interval(-sizeX * 0.5, sizeX * 0.5),
+      .Y = New Interval(-sizeY * 0.5, sizeY * 0.5),
+      .Z = New Interval(-sizeZ * 0.5, sizeZ * 0.5),
       .SourceKey = key}
 
     Return slot
@@ -440,7 +440,7 @@ Partial Public Class ClippingBoxComp
     ' Dispose first, so switching curves off leaves the cache empty.
     DisposeSectionCurves()
     If ShowSectionCurves Then
-      Dim modelAbSTolerance As Double = ModelAbsoluteTolerance()
+      Dim modelAbsTolerance As Double = ModelAbsoluteTolerance()
       For i As Integer = 0 To Slots.Count - 1
         Dim slot = Slots(i)
         ' SlotClipDrawables can be shorter than Slots; unmatched slots are skipped.
@@ -457,7 +457,7 @@ Partial Public Class ClippingBoxComp
         End Try
         Try
           For Each g As GeometryBase In drawables
-            CollectIntersectionCurves(g, slotBox, slotBrep, slot, modelAbSTolerance, SectionCurves)
+            CollectIntersectionCurves(g, slotBox, slotBrep, slot, modelAbsTolerance, SectionCurves)
           Next
         Finally
           If slotBrep IsNot Nothing Then
@@ -479,7 +479,7 @@ Partial Public Class ClippingBoxComp
     ' Dispose first, so switching fills off leaves the cache empty.
     DisposeSectionFills()
     If Not FillSections Then Exit Sub
-    Dim modelAbSTolerance As Double = ModelAbsoluteTolerance()
+    Dim modelAbsTolerance As Double = ModelAbsoluteTolerance()
     For i As Integer = 0 To Slots.Count - 1
       Dim slot = Slots(i)
       If Not slot.IsValid() OrElse i >= SlotClipDrawables.Count Then Continue For
@@ -495,31 +495,31 @@ Partial Public Class ClippingBoxComp
         'Get the center CutPlane location and normal direction to Orient the planar cut mesh to
         Dim cutPlane As New Plane(slot.FaceCenter(fi), slot.FaceOutwardNormal(fi))
         ' The cut test uses ten tolerances, never less than 0.001.
-        Dim tol As Double = Math.Max(modelAbSTolerance * PlanarGripPickPixels, 0.001)
+        Dim tol As Double = Math.Max(modelAbsTolerance * PlanarGripPickPixels, 0.001)
         If Not PlaneCutsThroughGeoms(closed, cutPlane, tol) Then Continue For
-        Dim cuttingMeshes As List(Of Mesh) = BuildFaceContainedPlaneFillMeshes(closed, slot, fi, cutPlane, modelAbSTolerance)
+        Dim cuttingMeshes As List(Of Mesh) = BuildFaceContainedPlaneFillMeshes(closed, slot, fi, cutPlane, modelAbsTolerance)
         If cuttingMeshes.Count = 0 Then Continue For
         'Clip the fill meshes to every other valid slot's box
         For oj As Integer = 0 To Slots.Count - 1
           If oj = i Then Continue For
           Dim other = Slots(oj)
           If Not other.IsValid() Then Continue For
-          Dim otherBrep As Mesh = Nothing
+          Dim otherMesh As Mesh = Nothing
           Try
             ' This is a box mesh with one face per side, used only as a clipping volume.
-            otherBrep = Mesh.CreateFromBox(other.ToBox(), 1, 1, 1)
+            otherMesh = Mesh.CreateFromBox(other.ToBox(), 1, 1, 1)
           Catch
-            otherBrep = Nothing
+            otherMesh = Nothing
           End Try
-          If otherBrep Is Nothing Then Continue For
+          If otherMesh Is Nothing Then Continue For
           Try
-            Dim clipped As List(Of Mesh) = BooleanIntersectMeshList(cuttingMeshes, otherBrep)
+            Dim clipped As List(Of Mesh) = BooleanIntersectMeshList(cuttingMeshes, otherMesh)
             ' The previous list is disposed as soon as the clipped result replaces it, so each
             ' pass holds only the latest meshes.
             DisposeMeshList(cuttingMeshes)
             cuttingMeshes = clipped
           Finally
-            otherBrep.Dispose()
+            otherMesh.Dispose()
           End Try
           ' Intersection can only shrink the set, so once it is empty no later slot can restore
           ' anything.
@@ -528,7 +528,7 @@ Partial Public Class ClippingBoxComp
         For Each fm As Mesh In cuttingMeshes
           If fm Is Nothing Then Continue For
           ' Invalid and non-cap pieces never enter SectionFills, so they are disposed here.
-          If Not fm.IsValid OrElse Not IsThinPlanarMeshCap(fm, cutPlane, modelAbSTolerance) Then
+          If Not fm.IsValid OrElse Not IsThinPlanarMeshCap(fm, cutPlane, modelAbsTolerance) Then
             Try
               fm.Dispose()
             Catch
@@ -539,17 +539,17 @@ Partial Public Class ClippingBoxComp
           Try
             ' Increase micro-offset proportional to slot size to avoid z-fighting vs strongly imprinted coplanar faces
             Dim fn As Vector3d = slot.FaceClipNormal(fi)
-            Dim slotDiagUm As Double = 0.0
+            Dim slotDiag As Double = 0.0
             Try
-              Dim bbU As BoundingBox = slot.ToBox().BoundingBox
-              If bbU.IsValid Then slotDiagUm = bbU.Diagonal.Length
+              Dim slotBb As BoundingBox = slot.ToBox().BoundingBox
+              If slotBb.IsValid Then slotDiag = slotBb.Diagonal.Length
             Catch
             End Try
             ' The offset is at least twenty tolerances and at least 0.01, growing with slot size.
             ' Example: tolerance 0.001 and slot diagonal 200 give max(0.02, 0.04) = 0.04.
-            Dim microU As Double = Math.Max(modelAbSTolerance * 20.0, 0.01)
-            If slotDiagUm > 0 Then microU = Math.Max(microU, slotDiagUm * 2.0E-4)
-            fm.Transform(Transform.Translation(fn * microU))
+            Dim microOffset As Double = Math.Max(modelAbsTolerance * 20.0, 0.01)
+            If slotDiag > 0 Then microOffset = Math.Max(microOffset, slotDiag * 2.0E-4)
+            fm.Transform(Transform.Translation(fn * microOffset))
           Catch
           End Try
           ' SectionFills now owns this mesh and disposes it on the next rebuild.

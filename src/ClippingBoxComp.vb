@@ -270,7 +270,7 @@ Partial Public Class ClippingBoxComp
     ''' </summary>
     Friend Function IsClippingLive() As Boolean
         If Locked OrElse Not Active Then Return False
-        If Not SpotsValid() Then Return False
+        If Not AnySlotValid() Then Return False
         If Params.Input.Count = 0 OrElse Params.Input(0).SourceCount = 0 Then Return False
         Dim doc = OnPingDocument()
         If doc Is Nothing OrElse Not doc.Enabled Then Return False
@@ -298,7 +298,7 @@ Partial Public Class ClippingBoxComp
     ''' </summary>
     Friend Function ShouldDrawBoxUi(doc As RhinoDoc) As Boolean
         If Locked Then Return False
-        If Not SpotsValid() Then Return False
+        If Not AnySlotValid() Then Return False
         If Params.Input.Count = 0 OrElse Params.Input(0).SourceCount = 0 Then Return False
         Dim ghDoc = OnPingDocument()
         If ghDoc Is Nothing OrElse Not ghDoc.Enabled Then Return False
@@ -311,7 +311,7 @@ Partial Public Class ClippingBoxComp
         ViewportPreview.EnsurePreviewRhinoDoc(Me)
         Dim ep = ViewportPreview.IsEffectivelyPreviewed(Me)
         Dim linkOk = ViewportPreview.IsLinkedRhinoDocumentActive(Me)
-        Dim lgtOk = SpotsValid()
+        Dim slotsOk = AnySlotValid()
         ' Handles need the selection gate from IsSelectionAllowedForViewport, but clipping
         ' (wantClip below) does not. With Lock unselected on, the clipped preview stays
         ' visible while the box handles appear only on the selected component.
@@ -319,7 +319,7 @@ Partial Public Class ClippingBoxComp
                       IsSelectionAllowedForViewport() AndAlso
                       ep AndAlso
                       linkOk AndAlso
-                      lgtOk AndAlso
+                      slotsOk AndAlso
                       Params.Input.Count > 0 AndAlso
                       Params.Input(0).SourceCount > 0
 
@@ -343,7 +343,7 @@ Partial Public Class ClippingBoxComp
         Dim wantClip = Not Locked AndAlso
                        ep AndAlso
                        linkOk AndAlso
-                       lgtOk AndAlso
+                       slotsOk AndAlso
                        Params.Input.Count > 0 AndAlso
                        Params.Input(0).SourceCount > 0
         If ClipConduit IsNot Nothing Then

@@ -106,18 +106,18 @@ Public Class ClippingBoxMouse
 
     Dim slotIdx As Integer = -1
     Dim isPlane As Boolean = False
-    Dim cornerIdx As Integer = -1
-    Dim faceHint As Integer = -1
+    Dim handleIdx As Integer = -1
+    Dim planeFace As Integer = -1
     ' Register the view here so PreviewRhinoDoc works and OnMouseMove can preview the same open doc
     ' without requiring a prior RhinoView.MouseDown handler firing.
     ViewportCursor.NotifyRhinoClientPick(e.View, e.ViewportPoint)
     ' Cancel is set only after a handle is hit, so other clicks reach Rhino unchanged.
-    If Not _comp.PickHandle(vp, e.ViewportPoint, slotIdx, isPlane, cornerIdx, faceHint) Then Return
+    If Not _comp.PickHandle(vp, e.ViewportPoint, slotIdx, isPlane, handleIdx, planeFace) Then Return
 
     _dragKind = If(isPlane, 2, 1)
     _dragSlot = slotIdx
-    _dragIndex = cornerIdx
-    _dragPlaneFace = faceHint
+    _dragIndex = handleIdx
+    _dragPlaneFace = planeFace
     _downViewport = e.ViewportPoint
     ' Polling stops for the duration of the drag.
     If _hoverTimer IsNot Nothing Then _hoverTimer.Enabled = False
