@@ -352,8 +352,7 @@ Partial Public Class ClippingBoxComp
         If joined Is Nothing Then
             fillCurves = faceCrvs
         Else
-            Dim jcrvs As IEnumerable(Of Curve) = joined
-            fillCurves = jcrvs
+            fillCurves = joined
         End If
 
         For Each c As Curve In fillCurves

@@ -303,13 +303,13 @@ Partial Public Class ClippingBoxComp
   Private Function UiFaceEdge(hovering As Boolean) As Color
     Dim c As Color = UiHandleColour(hovering)
     ' Edges are forced fully opaque, while the face fill keeps the handle colour's own alpha.
-    Return Color.FromArgb(255, CInt(c.R), CInt(c.G), CInt(c.B))
+    Return Color.FromArgb(255, c.R, c.G, c.B)
   End Function
 
   Private Function UiCornerColour(hovered As Boolean) As Color
     Dim c As Color = UiHandleColour(hovered)
     ' Corners are forced opaque in the same way as face edges.
-    Return Color.FromArgb(255, CInt(c.R), CInt(c.G), CInt(c.B))
+    Return Color.FromArgb(255, c.R, c.G, c.B)
   End Function
 
   Private Function UiCurveThickness(state As Integer) As Integer
@@ -443,7 +443,7 @@ Partial Public Class ClippingBoxComp
     Dim proxy As Brep = Brep.CreateFromBox(b)
     ' If the box Brep cannot be built or is invalid, for example from a degenerate box, the
     ' centre point stands in.
-    If proxy IsNot Nothing AndAlso CType(proxy, CommonObject).IsValid Then Return proxy
+    If proxy IsNot Nothing AndAlso proxy.IsValid Then Return proxy
     Return New Rhino.Geometry.Point(b.Center)
   End Function
 
@@ -540,7 +540,7 @@ Partial Public Class ClippingBoxComp
     If grp Is Nothing Then
       Dim castGroup As Types.GH_GeometryGroup = Nothing
       Try
-        If DirectCast(goo, IGH_Goo).CastTo(castGroup) AndAlso castGroup IsNot Nothing Then grp = castGroup
+        If goo.CastTo(castGroup) AndAlso castGroup IsNot Nothing Then grp = castGroup
       Catch
         grp = Nothing
       End Try
@@ -734,9 +734,8 @@ Partial Public Class ClippingBoxComp
     ' The frame is the world XY orientation at the box centre, with symmetric intervals.
     ' Example: X from 0 to 10, tol 0.001, diagonal about 17.3 gives inflation 0.01, sizeX 10.02
     ' and X = ±5.01.
-    Dim c As New Point3d(bbx.Center.X, bbx.Center.Y, bbx.Center.Z)
     Return New ClippingBoxSlot() With {
-      .Frame = New Plane(c, Vector3d.ZAxis),
+      .Frame = New Plane(bbx.Center, Vector3d.ZAxis),
       .X = New Interval(-sizeX * 0.5, sizeX * 0.5),
       .Y = New Interval(-sizeY * 0.5, sizeY * 0.5),
       .Z = New Interval(-sizeZ * 0.5, sizeZ * 0.5),

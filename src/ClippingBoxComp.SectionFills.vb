@@ -298,7 +298,7 @@ Partial Public Class ClippingBoxComp
                 Dim bb As BoundingBox = geom.GetBoundingBox(True)
                 If Not bb.IsValid Then Continue For
                 For Each corner As Point3d In bb.GetCorners()
-                    Dim s As Double = New Vector3d(corner - plane.Origin) * plane.Normal
+                    Dim s As Double = (corner - plane.Origin) * plane.Normal
                     If s < minSigned Then minSigned = s
                     If s > maxSigned Then maxSigned = s
                     hasBounds = True
@@ -343,7 +343,7 @@ Partial Public Class ClippingBoxComp
             If brep.Vertices IsNot Nothing Then
                 For Each vertex As BrepVertex In brep.Vertices
                     If vertex Is Nothing Then Continue For
-                    Dim s As Double = New Vector3d(vertex.Location - plane.Origin) * plane.Normal
+                    Dim s As Double = (vertex.Location - plane.Origin) * plane.Normal
                     If s < minSigned Then minSigned = s
                     If s > maxSigned Then maxSigned = s
                     hasVertices = True
@@ -355,7 +355,7 @@ Partial Public Class ClippingBoxComp
                 Dim bb As BoundingBox = brep.GetBoundingBox(True)
                 If Not bb.IsValid Then Return False
                 For Each corner As Point3d In bb.GetCorners()
-                    Dim s As Double = New Vector3d(corner - plane.Origin) * plane.Normal
+                    Dim s As Double = (corner - plane.Origin) * plane.Normal
                     If s < minSigned Then minSigned = s
                     If s > maxSigned Then maxSigned = s
                 Next
@@ -397,8 +397,7 @@ Partial Public Class ClippingBoxComp
             For vi As Integer = 0 To mesh.Vertices.Count - 1
                 ' Vertices are stored as single-precision points, so each is widened to Point3d
                 ' before the offset is taken.
-                Dim s As Double = New Vector3d( _
-                    CType(mesh.Vertices(vi), Point3d) - plane.Origin) * plane.Normal
+                Dim s As Double = (CType(mesh.Vertices(vi), Point3d) - plane.Origin) * plane.Normal
                 If s < minSigned Then minSigned = s
                 If s > maxSigned Then maxSigned = s
             Next

@@ -86,14 +86,12 @@ Partial Public Class ClippingBoxComp
     ' symmetric about zero.
     Dim slotFrame = New Plane(worldPt, frame.XAxis, frame.YAxis)
 
-    Dim slot = New ClippingBoxSlot() With {
+    Return New ClippingBoxSlot() With {
       .Frame = slotFrame,
       .X = New Interval(-sizeX * 0.5, sizeX * 0.5),
       .Y = New Interval(-sizeY * 0.5, sizeY * 0.5),
       .Z = New Interval(-sizeZ * 0.5, sizeZ * 0.5),
       .SourceKey = key}
-
-    Return slot
   End Function
 
   'Accumulates the bounds of a goo into localUnion, measured in the local space of the given frame.

@@ -43,7 +43,7 @@ Partial Public Class ClippingBoxComp
       pts.Clear()
       Dim si As Integer = 0
       Do While si <= numSeg
-        pts.Add(crv.PointAtNormalizedLength(si / CDbl(numSeg)))
+        pts.Add(crv.PointAtNormalizedLength(si / numSeg))
         si += 1
       Loop
     End If
@@ -242,8 +242,6 @@ Partial Public Class ClippingBoxComp
     ReadSectionCurvesInput(DA)
     ReadFillSectionsInput(DA)
 
-    Dim halfDefault As Double = DefaultHalfSize
-
     If Params.Input(0).SourceCount = 0 Then
       ClearBoxAndStopClipping()
       Return
@@ -293,7 +291,7 @@ Partial Public Class ClippingBoxComp
       Dim orientPlane As Plane = Plane.Unset
       TryResolveOrientPlane(planeTree, path, bi, pathCount, orientPlane)
 
-      Dim s As ClippingBoxSlot = BuildSlotFromGoos(goos, halfDefault, path.ToString(), orientPlane)
+      Dim s As ClippingBoxSlot = BuildSlotFromGoos(goos, DefaultHalfSize, path.ToString(), orientPlane)
       bi += 1
       If Not s.IsValid() Then Continue For
 

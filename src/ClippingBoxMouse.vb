@@ -141,8 +141,8 @@ Public Class ClippingBoxMouse
     End If
 
     If Not _dragged Then
-      Dim dx As Double = CDbl(e.ViewportPoint.X) - _downViewport.X
-      Dim dy As Double = CDbl(e.ViewportPoint.Y) - _downViewport.Y
+      Dim dx As Double = e.ViewportPoint.X - _downViewport.X
+      Dim dy As Double = e.ViewportPoint.Y - _downViewport.Y
       ' The squared distance is compared with 3 px squared (9). For example, a move of (2, 2)
       ' gives 8, so it still counts as a click.
       If (dx * dx + dy * dy) < (ClickSlopPx * ClickSlopPx) Then

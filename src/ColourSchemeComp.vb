@@ -690,13 +690,13 @@ Public Class ColourSchemeComp
     ' Called from AddedToDocument, VariableParameterMaintenance and BeforeSolveInstance. Without
     ' the flag, each call would add one more handler.
     If _csOutputHooked OrElse Params.Output.Count = 0 Then Return
-    AddHandler CType(Params.Output(0), IGH_DocumentObject).ObjectChanged, AddressOf OnCsOutputChanged
+    AddHandler Params.Output(0).ObjectChanged, AddressOf OnCsOutputChanged
     _csOutputHooked = True
   End Sub
 
   Private Sub UnhookCsOutputEvents()
     If Not _csOutputHooked OrElse Params.Output.Count = 0 Then Return
-    RemoveHandler CType(Params.Output(0), IGH_DocumentObject).ObjectChanged, AddressOf OnCsOutputChanged
+    RemoveHandler Params.Output(0).ObjectChanged, AddressOf OnCsOutputChanged
     _csOutputHooked = False
   End Sub
 

@@ -788,14 +788,14 @@ Friend Module ColourSchemePresets
             Dim rr As Integer = CInt(pastelCol.R + (255 - pastelCol.R) * pastel * 0.45)
             Dim gg As Integer = CInt(pastelCol.G + (255 - pastelCol.G) * pastel * 0.45)
             Dim bb As Integer = CInt(pastelCol.B + (255 - pastelCol.B) * pastel * 0.45)
-            colour = Color.FromArgb(CInt(colour.A), ClampByte(rr), ClampByte(gg), ClampByte(bb))
+            colour = Color.FromArgb(colour.A, ClampByte(rr), ClampByte(gg), ClampByte(bb))
             RgbToHsl(colour.R, colour.G, colour.B, h, s, l)
         Else
             colour = HslToColor(colour.A, h, s, l)
         End If
         ' Without remapping the colour's own alpha is kept, so preset alphas survive.
         If Not remapTransparency Then
-            Return Color.FromArgb(CInt(colour.A), CInt(colour.R), CInt(colour.G), CInt(colour.B))
+            Return Color.FromArgb(colour.A, colour.R, colour.G, colour.B)
         End If
         ' With remapping the colour's original alpha is discarded and replaced by the role's
         ' curve.
@@ -819,7 +819,7 @@ Friend Module ColourSchemePresets
                 ' Fills follow transparency directly; 1 makes them fully transparent.
                 alpha = ClampByte(CInt(255 * (1.0 - transparency)))
         End Select
-        Return Color.FromArgb(alpha, CInt(colour.R), CInt(colour.G), CInt(colour.B))
+        Return Color.FromArgb(alpha, colour.R, colour.G, colour.B)
     End Function
 
     Private Function ClampByte(v As Integer) As Integer

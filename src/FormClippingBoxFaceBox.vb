@@ -183,13 +183,13 @@ Public Class FormClippingBoxFaceBox
         ' Outside dismissal waits for both this 180 ms delay and the 420 ms window set in the
         ' constructor.
         Dim delay As New Timer With {.Interval = 180}
-        AddHandler delay.Tick, DirectCast(
+        AddHandler delay.Tick,
             Sub()
                 ' The timer fires once and then disposes itself.
                 delay.Stop()
                 delay.Dispose()
                 _outsideDismissReady = True
-            End Sub, EventHandler)
+            End Sub
         delay.Start()
     End Sub
 

@@ -31,7 +31,7 @@ Friend NotInheritable Class GumballNumericBackdropMouse
                FormTextTagBox.ConsumeBackdropMouseDown() OrElse FormCurveSliderBox.ConsumeBackdropMouseDown() OrElse
                FormClippingBoxFaceBox.ConsumeBackdropMouseDown() Then
             ' Cancelling keeps the click from reaching the viewport and the model.
-            CType(e, CancelEventArgs).Cancel = True
+            e.Cancel = True
         End If
     End Sub
 
