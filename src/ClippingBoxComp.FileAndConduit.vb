@@ -25,9 +25,6 @@ Partial Public Class ClippingBoxComp
   Implements IGH_VariableParameterComponent,
              IZuiBulkHost
 
-#Region "Component Members"
-#End Region
-
 #Region "Component IO"
   ''' <summary>
   ''' Each slot's frame is stored as an origin plus X and Y axes. The Z axis is never written and is

@@ -26,18 +26,6 @@ Partial Public Class ClippingBoxComp
   Implements IGH_VariableParameterComponent, IZuiBulkHost
 
 
-#Region "Members"
-  'One entry per output slot (0-based); each slot defines a clipping volume.
-  'Per-slot list of drawable geometry to clip.
-  'Cached section curves of all slots.
-  'Cached section fill meshes of all slots.
-  'Current default halfsize of slots
-  'Flag for the overall 'Fill Sections' function being enabled by the Right-Click menu
-  'Flag for the overall 'Show Section Curves' function being enabled by the Right-Click menu
-
-  'Base pick radius of planar grips
-#End Region
-
 #Region "Methods"
 #Region "ClippingBox Methods"
 #Region "Slot Helpers"
@@ -303,13 +291,13 @@ Partial Public Class ClippingBoxComp
       key &= "|" & PlaneKeyFragment(orientPlane)
     End If
 
-    'Logic Block for "Default Styled" 1 plane only slot case:
+    'A single plane without geometry gives a default-sized slot on that plane:
     If Not sawGeometry AndAlso planes.Count = 1 Then
       Dim slotPlane As Plane = If(orientActive, orientPlane, planes(0))
       Return SlotFromPlane(slotPlane, halfSize, key)
     End If
 
-    'Logic Loop Block #2 accumulates a bounding box for building a new clipping cube:
+    'Accumulate a bounding box for building a new clipping cube:
     If orientActive Then
       'Oriented path: accumulate plane-origin contributions into the local frame, then build a frame-
       'anchored slot and stamp the key onto SourceKey.

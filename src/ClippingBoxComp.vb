@@ -25,11 +25,15 @@ Partial Public Class ClippingBoxComp
     ''' </summary>
     Private Const BaseOutputCount As Integer = 0
 
+    'One entry per output slot (0-based); each slot defines a clipping volume.
     Friend Slots As New List(Of ClippingBoxSlot)
 
     Friend SlotPaths As New List(Of GH_Path)
+    'Per-slot list of drawable geometry to clip.
     Friend SlotClipDrawables As New List(Of List(Of GeometryBase))
+    'Cached section curves of all slots.
     Friend SectionCurves As New List(Of Curve)
+    'Cached section fill meshes of all slots.
     Friend SectionFills As New List(Of Mesh)
 
     ''' <summary>Slot index currently under the mouse; -1 when none.</summary>
@@ -41,10 +45,13 @@ Partial Public Class ClippingBoxComp
 
     Friend Active As Boolean = True
     Friend LockUnselected As Boolean = True
+    'Current default halfsize of slots
     Friend DefaultHalfSize As Double = ClippingBoxComp.PlanarGripPickPixels
     Friend Scheme As ColourSchemeData
     Friend HasScheme As Boolean = False
+    'Flag for the overall 'Fill Sections' function being enabled by the Right-Click menu
     Friend FillSections As Boolean = False
+    'Flag for the overall 'Show Section Curves' function being enabled by the Right-Click menu
     Friend ShowSectionCurves As Boolean = True
 
     Friend ReadOnly Property PreviewRhinoDoc As RhinoDoc
@@ -60,6 +67,7 @@ Partial Public Class ClippingBoxComp
     Private Const HandlePixels As Double = 14.0
     Private Const CornerHandlePixels As Double = 9.0
     Private Const PlanarGripPixels As Double = 18.0
+    'Base pick radius of planar grips
     Private Const PlanarGripPickPixels As Double = 10.0
     Private Const MinBoxScreenPixelsForHandles As Double = 56.0
     Private Const MinHalfExtent As Double = 0.000001
