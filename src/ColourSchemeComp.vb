@@ -846,7 +846,7 @@ Public Class ColourSchemeComp
       If ColourSchemePresets.IsUserPresetSlot(presetIndex) Then
         ' Unused (or reset) user slot → start BLANK.
         scheme = Nothing
-      ElseIf presetIndex > 999 OrElse presetIndex < 0 Then
+      ElseIf presetIndex > ColourSchemePresets.MaxUserPresetIndex OrElse presetIndex < 0 Then
         AddRuntimeMessage(GH_RuntimeMessageLevel.Warning,
                           "Unknown preset " & presetIndex.ToString() & ". Use 0 (Custom), 1–10 (built-in), or 11–999 (user on disk).")
         scheme = Nothing
