@@ -584,7 +584,7 @@ Public Class ColourSchemeComp
     Return ZuiBulkOps.CanHide(Me, AddressOf IsRemovableZuiInput, Nothing)
   End Function
 
-  Private Function CanHideUnusedZui_IZ() As Boolean Implements IZuiBulkHost.CanHideUnusedZui
+  Private Function IZuiBulkHost_CanHideUnusedZui() As Boolean Implements IZuiBulkHost.CanHideUnusedZui
     Return CanHideUnusedZui()
   End Function
 
@@ -592,7 +592,7 @@ Public Class ColourSchemeComp
     Return NextZuiKindToInsert() <> ZuiOptionalKind.None
   End Function
 
-  Private Function CanShowMoreZui_IZ() As Boolean Implements IZuiBulkHost.CanShowMoreZui
+  Private Function IZuiBulkHost_CanShowMoreZui() As Boolean Implements IZuiBulkHost.CanShowMoreZui
     Return CanShowMoreZui()
   End Function
 
@@ -609,7 +609,7 @@ Public Class ColourSchemeComp
     End If
   End Sub
 
-  Private Sub HideUnusedZui_IZ() Implements IZuiBulkHost.HideUnusedZui
+  Private Sub IZuiBulkHost_HideUnusedZui() Implements IZuiBulkHost.HideUnusedZui
     HideUnusedZui()
   End Sub
 
@@ -631,7 +631,7 @@ Public Class ColourSchemeComp
     End If
   End Sub
 
-  Private Sub ShowAllZui_IZ() Implements IZuiBulkHost.ShowAllZui
+  Private Sub IZuiBulkHost_ShowAllZui() Implements IZuiBulkHost.ShowAllZui
     ShowAllZui()
   End Sub
 
