@@ -298,18 +298,18 @@ Partial Public Class ClippingBoxComp
                 End If
                 If mf Is Nothing Then Return
                 Try
-                    Dim c2 As Curve() = Nothing
+                    Dim contours As Curve() = Nothing
                     Try
                         ' This path samples contours, while AppendMeshPlaneFaceCurves uses an
                         ' exact plane intersection, so the two can give slightly different loops.
-                        c2 = Mesh.CreateContourCurves(mf, planeAtFace, tol)
+                        contours = Mesh.CreateContourCurves(mf, planeAtFace, tol)
                     Catch
-                        c2 = Nothing
+                        contours = Nothing
                     End Try
                     ' This Return is inside the inner Try, so the Finally still disposes a mesh
                     ' built from a SubD.
-                    If c2 Is Nothing Then Return
-                    For Each x As Curve In c2
+                    If contours Is Nothing Then Return
+                    For Each x As Curve In contours
                         If x Is Nothing Then Continue For
                         Try
                             ClippingBoxComp.AppendTrimmedToFace(x, slot, face, tol, dest)

@@ -33,9 +33,9 @@ Public Class GeometrySelectCompAtt
   End Sub
 
   Public Overrides Function InvalidateCanvas(canvas As GH_Canvas, e As GH_CanvasMouseEvent) As Boolean
-    Dim flag As Boolean = MyBase.InvalidateCanvas(canvas, e)
+    Dim baseInvalidated As Boolean = MyBase.InvalidateCanvas(canvas, e)
     ' Redraws if button hover changed, even when the base asks for none.
-    Return If(_zuiBulk.InvalidateHover(canvas, e, Bounds), True, flag)
+    Return If(_zuiBulk.InvalidateHover(canvas, e, Bounds), True, baseInvalidated)
   End Function
 
   Public Overrides Function IsPickRegion(point As PointF) As Boolean
